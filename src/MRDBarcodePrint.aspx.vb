@@ -15,26 +15,26 @@ Partial Public Class MRD_MRDBarcodePrint
         Dim ins As String = ""
         Dim _patientbll As New Cylaza.Mediware.CAS.Domain.PatientBLL
         If Not IsNothing(Request("PtNo")) Then
-            PtNo = Trim(Request("PtNo").ToString)
+            PtNo = Trim(Request("PtNo"))
 
             If Not IsNothing(Request("vscslno")) Then
-                Vscslno = Trim(Request("vscslno").ToString)
+                Vscslno = Trim(Request("vscslno"))
             End If
 
             If Not IsNothing(Request("docode")) Then
-                Doc = Trim(Request("docode").ToString)
+                Doc = Trim(Request("docode"))
             End If
 
             If Not IsNothing(Request("type")) Then
-                Type = Trim(Request("type").ToString)
+                Type = Trim(Request("type"))
             End If
 
             If Not IsNothing(Request("mhcode")) Then
-                mh = Trim(Request("mhcode").ToString)
+                mh = Trim(Request("mhcode"))
             End If
 
             If Not IsNothing(Request("insno")) Then
-                ins = Trim(Request("insno").ToString)
+                ins = Trim(Request("insno"))
             End If
 
             PatientList = PatientBarCodeBLL.GetPatientDetlBarcode(PtNo, Vscslno, Doc, mh, Type, ins)
@@ -142,7 +142,7 @@ Partial Public Class MRD_MRDBarcodePrint
                                     End If
                                 End If
                             End If
-                            .Write(Pvalidto & "")
+                            .Write(Pvalidto)
 
                             .Write(vbNewLine)
                         Next
