@@ -13,7 +13,7 @@ Partial Public Class MRD_MRDBarcodePrint
         Dim Vscslno As String = ""
         Dim mh As String = ""
         Dim ins As String = ""
-        Dim _patientbll As New Cylaza.Mediware.CAS.Domain.PatientBLL
+        Dim _patientbll As New PatientBLL
         If Not IsNothing(Request("PtNo")) Then
             PtNo = Trim(Request("PtNo"))
 
